@@ -351,7 +351,7 @@ Public Class Bridge
                     Loop
 
                     iLen = moContainer.VU.Buffer.Length - i
-                    Dim arbyDDD(iLen) As Byte
+                    Dim arbyDDD(iLen - 1) As Byte
                     Array.Copy(moContainer.VU.Buffer, i, arbyDDD, 0, iLen)
 
                     iAssemblyLen = arby.Length
