@@ -11,7 +11,6 @@ Namespace Digital
         Private moGARTENIAInfo As GARTENIAInfo
         Private moCard As Card
         Private moVU As VU
-        Private miGeneration As Integer = 1
 
         ''' <summary>
         ''' Die Datei lesen
@@ -30,10 +29,8 @@ Namespace Digital
 
             If arbyData(0) = &H76 Then
                 moVU = New VU(arbyData)
-                miGeneration = moVU.Generation
             Else
                 moCard = New Card(arbyData)
-                miGeneration = moCard.Generation
             End If
 
         End Sub
@@ -70,7 +67,9 @@ Namespace Digital
         ''' </summary>
         Public ReadOnly Property Generation() As Integer
             Get
-                Return miGeneration
+                If Not moVU Is Nothing Then Return moVU.Generation
+                If Not moCard Is Nothing Then Return moCard.Generation
+                Return 1
             End Get
         End Property
 

@@ -49,7 +49,7 @@ Namespace Digital
                         Dim iType As Integer
                         Do
                             iType = Data(iEnd)
-                            iEnd += 5 + CInt(ToNumber(Data, iEnd + 1, 2) * ToNumber(Data, iEnd + 3, 2))
+                            iEnd = Overview.NextRecordArray(Data, iEnd)
                         Loop Until iType = 8
                     End If
                 ElseIf iTrep >= 1 AndAlso iTrep <= 5 Then
@@ -199,7 +199,6 @@ Namespace Digital
                 Return
             End If
 
-            ' Record-Arrays: recordType (1), recordSize (2), noOfRecords (2), Sätze
             Dim iPos As Integer = 2
             Do While iPos < Data.Length
                 Dim iRecord As Integer = iPos + 5
@@ -214,10 +213,18 @@ Namespace Digital
                     Case &H3
                         moCurrentDateTime = New TimeReal(Data, iRecord)
                 End Select
-                iPos = iRecord + CInt(ToNumber(Data, iPos + 1, 2) * ToNumber(Data, iPos + 3, 2))
+                iPos = NextRecordArray(Data, iPos)
             Loop
 
         End Sub
+
+        ''' <summary>
+        ''' Anfang des Record-Arrays hinter dem an Start: recordType (1), recordSize (2),
+        ''' noOfRecords (2), Sätze
+        ''' </summary>
+        Friend Shared Function NextRecordArray(ByVal Data() As Byte, ByVal Start As Integer) As Integer
+            Return Start + 5 + CInt(ToNumber(Data, Start + 1, 2) * ToNumber(Data, Start + 3, 2))
+        End Function
 
         Public ReadOnly Property VehicleIdentificationNumber() As IA5String
             Get
