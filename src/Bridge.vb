@@ -329,6 +329,11 @@ Public Class Bridge
                     Array.Copy(arbyFirmIdent, 0, arbyCtrlBlock, 46, iLen)
                 End If
 
+                If mdDownloadDate > #1/1/1970# Then
+                    iLen = CInt(DateDiff(DateInterval.Second, #1/1/1970#, mdDownloadDate))
+                    Array.Copy(ByteConverter.FromHex(String.Format("{0:X8}", iLen)), 0, arbyCtrlBlock, 225, 4)
+                End If
+
                 Dim arbyCtrlBlockEncrypt() As Byte = ByteConverter.AESEncrypt(ByteConverter.SubArray(arbyCtrlBlock, 2, arbyCtrlBlock.Length - 2), arbyAESKey, arbyAESIV)
 
                 iLen = arbyCtrlBlockEncrypt.Length
