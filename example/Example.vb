@@ -16,11 +16,11 @@ Module Example
 
         For iCount As Integer = 1 To oPatterns.Count
             Dim oPattern As Pattern = CType(oPatterns(iCount), Pattern)
-            Console.WriteLine("{0}  {1}  {2}", iCount, oPattern, oBridge.ContainerFileName.Compose(oPattern.f))
+            Console.WriteLine("{0}  {1}  {2}", iCount, oPattern, oBridge.ContainerFileName.Compose(oPattern.Text))
         Next
 
         Dim oChosen As Pattern = CType(oPatterns(If(Args.Length > 2, CInt(Args(2)), 1)), Pattern)
-        Dim sFileName As String = IO.Path.Combine(Args(1), oBridge.ContainerFileName.Compose(oChosen.f))
+        Dim sFileName As String = IO.Path.Combine(Args(1), oBridge.ContainerFileName.Compose(oChosen.Text))
         oBridge.Save(sFileName, oChosen.Crypt)
         Console.WriteLine("saved {0}", sFileName)
         Return 0

@@ -272,7 +272,7 @@ Public Class ContainerFileName
                     .Date = pt.Attributes("Date").Value
                     .Count = pt.Attributes("Count").Value
                     ' The element text is the pattern later passed to Compose.
-                    .f = pt.InnerText
+                    .Text = pt.InnerText
                 End With
                 Patterns.Add(Pattern)
             Next
@@ -294,7 +294,7 @@ Public Class Pattern
     Public Crypt As Boolean
     Public [Date] As Boolean
     Public Count As Boolean
-    Public f As String
+    Public Text As String
     
     ''' ----------------------------------------------------------------------------------------------------
     ''' <summary>
