@@ -421,39 +421,39 @@ Public Class Bridge
 
                     ' nur für Teilcontainer
                     If Not moContainer.VU.VuVehicleSpeedHistogram Is Nothing Then
-                        Dim ovu160 As VuVehicleSpeedHistogram = moContainer.VU.VuVehicleSpeedHistogram
+                        Dim oVuVehicleSpeedHistogram As VuVehicleSpeedHistogram = moContainer.VU.VuVehicleSpeedHistogram
                         iAssemblyLen = arby.Length
-                        iContainerLen = ovu160.Buffer.Length
+                        iContainerLen = oVuVehicleSpeedHistogram.Buffer.Length
                         Array.Resize(arby, iAssemblyLen + iContainerLen + 4)
                         Array.Copy(ByteConverter.FromHex(String.Format("{0:X8}", iContainerLen)), 0, arby, iAssemblyLen, 4)
-                        Array.Copy(ovu160.Buffer, 0, arby, iAssemblyLen + 4, iContainerLen)
+                        Array.Copy(oVuVehicleSpeedHistogram.Buffer, 0, arby, iAssemblyLen + 4, iContainerLen)
                     End If
 
                     If Not moContainer.VU.VuQuarterSpeed Is Nothing Then
-                        Dim ovu148 As VuQuarterSpeed = moContainer.VU.VuQuarterSpeed
+                        Dim oVuQuarterSpeed As VuQuarterSpeed = moContainer.VU.VuQuarterSpeed
                         iAssemblyLen = arby.Length
-                        iContainerLen = ovu148.Buffer.Length
+                        iContainerLen = oVuQuarterSpeed.Buffer.Length
                         Array.Resize(arby, iAssemblyLen + iContainerLen + 4)
                         Array.Copy(ByteConverter.FromHex(String.Format("{0:X8}", iContainerLen)), 0, arby, iAssemblyLen, 4)
-                        Array.Copy(ovu148.Buffer, 0, arby, iAssemblyLen + 4, iContainerLen)
+                        Array.Copy(oVuQuarterSpeed.Buffer, 0, arby, iAssemblyLen + 4, iContainerLen)
                     End If
 
                     If Not moContainer.VU.VuEngineSpeedHistogram Is Nothing Then
-                        Dim ovu164 As VuEngineSpeedHistogram = moContainer.VU.VuEngineSpeedHistogram
+                        Dim oVuEngineSpeedHistogram As VuEngineSpeedHistogram = moContainer.VU.VuEngineSpeedHistogram
                         iAssemblyLen = arby.Length
-                        iContainerLen = ovu164.Buffer.Length
+                        iContainerLen = oVuEngineSpeedHistogram.Buffer.Length
                         Array.Resize(arby, iAssemblyLen + iContainerLen + 4)
                         Array.Copy(ByteConverter.FromHex(String.Format("{0:X8}", iContainerLen)), 0, arby, iAssemblyLen, 4)
-                        Array.Copy(ovu164.Buffer, 0, arby, iAssemblyLen + 4, iContainerLen)
+                        Array.Copy(oVuEngineSpeedHistogram.Buffer, 0, arby, iAssemblyLen + 4, iContainerLen)
                     End If
 
                     If Not moContainer.VU.VuD1D2Status Is Nothing Then
-                        Dim ovu152 As VuD1D2Status = moContainer.VU.VuD1D2Status
+                        Dim oVuD1D2Status As VuD1D2Status = moContainer.VU.VuD1D2Status
                         iAssemblyLen = arby.Length
-                        iContainerLen = ovu152.Buffer.Length
+                        iContainerLen = oVuD1D2Status.Buffer.Length
                         Array.Resize(arby, iAssemblyLen + iContainerLen + 4)
                         Array.Copy(ByteConverter.FromHex(String.Format("{0:X8}", iContainerLen)), 0, arby, iAssemblyLen, 4)
-                        Array.Copy(ovu152.Buffer, 0, arby, iAssemblyLen + 4, iContainerLen)
+                        Array.Copy(oVuD1D2Status.Buffer, 0, arby, iAssemblyLen + 4, iContainerLen)
                     End If
 
                     If Not moContainer.VU.VuExtraOdometer Is Nothing Then
@@ -562,35 +562,35 @@ Public Class Bridge
 
                     ' nur für Teilcontainer
                     If Not moContainer.VU.VuVehicleSpeedHistogram Is Nothing Then
-                        Dim ovu160 As VuVehicleSpeedHistogram = moContainer.VU.VuVehicleSpeedHistogram
+                        Dim oVuVehicleSpeedHistogram As VuVehicleSpeedHistogram = moContainer.VU.VuVehicleSpeedHistogram
                         iAssemblyLen = arby.Length
-                        iContainerLen = ovu160.Buffer.Length
+                        iContainerLen = oVuVehicleSpeedHistogram.Buffer.Length
                         Array.Resize(arby, iAssemblyLen + iContainerLen)
-                        Array.Copy(ovu160.Buffer, 0, arby, iAssemblyLen, iContainerLen)
+                        Array.Copy(oVuVehicleSpeedHistogram.Buffer, 0, arby, iAssemblyLen, iContainerLen)
                     End If
 
                     If Not moContainer.VU.VuQuarterSpeed Is Nothing Then
-                        Dim ovu148 As VuQuarterSpeed = moContainer.VU.VuQuarterSpeed
+                        Dim oVuQuarterSpeed As VuQuarterSpeed = moContainer.VU.VuQuarterSpeed
                         iAssemblyLen = arby.Length
-                        iContainerLen = ovu148.Buffer.Length
+                        iContainerLen = oVuQuarterSpeed.Buffer.Length
                         Array.Resize(arby, iAssemblyLen + iContainerLen)
-                        Array.Copy(ovu148.Buffer, 0, arby, iAssemblyLen, iContainerLen)
+                        Array.Copy(oVuQuarterSpeed.Buffer, 0, arby, iAssemblyLen, iContainerLen)
                     End If
 
                     If Not moContainer.VU.VuEngineSpeedHistogram Is Nothing Then
-                        Dim ovu164 As VuEngineSpeedHistogram = moContainer.VU.VuEngineSpeedHistogram
+                        Dim oVuEngineSpeedHistogram As VuEngineSpeedHistogram = moContainer.VU.VuEngineSpeedHistogram
                         iAssemblyLen = arby.Length
-                        iContainerLen = ovu164.Buffer.Length
+                        iContainerLen = oVuEngineSpeedHistogram.Buffer.Length
                         Array.Resize(arby, iAssemblyLen + iContainerLen)
-                        Array.Copy(ovu164.Buffer, 0, arby, iAssemblyLen, iContainerLen)
+                        Array.Copy(oVuEngineSpeedHistogram.Buffer, 0, arby, iAssemblyLen, iContainerLen)
                     End If
 
                     If Not moContainer.VU.VuD1D2Status Is Nothing Then
-                        Dim ovu152 As VuD1D2Status = moContainer.VU.VuD1D2Status
+                        Dim oVuD1D2Status As VuD1D2Status = moContainer.VU.VuD1D2Status
                         iAssemblyLen = arby.Length
-                        iContainerLen = ovu152.Buffer.Length
+                        iContainerLen = oVuD1D2Status.Buffer.Length
                         Array.Resize(arby, iAssemblyLen + iContainerLen)
-                        Array.Copy(ovu152.Buffer, 0, arby, iAssemblyLen, iContainerLen)
+                        Array.Copy(oVuD1D2Status.Buffer, 0, arby, iAssemblyLen, iContainerLen)
                     End If
 
                     If Not moContainer.VU.VuExtraOdometer Is Nothing Then
