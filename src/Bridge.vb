@@ -272,7 +272,7 @@ Public Class Bridge
 
                 iLen = arbyCtrlBlockEncrypt.Length
                 Array.Resize(arby, iLen + 6)
-                Array.Copy(ByteConverter.FromHex(String.Format("{0:X8}", iLen + 2)), CType(arby, Array), 4)
+                Array.Copy(ByteConverter.FromHex(String.Format("{0:X8}", iLen + 2)), arby, 4)
                 Array.Copy(arbyCtrlBlock, 0, arby, 4, 2)
                 Array.Copy(arbyCtrlBlockEncrypt, 0, arby, 6, iLen)
 
@@ -338,7 +338,7 @@ Public Class Bridge
 
                 iLen = arbyCtrlBlockEncrypt.Length
                 Array.Resize(arby, iLen + 6)
-                Array.Copy(ByteConverter.FromHex(String.Format("{0:X8}", iLen + 2)), CType(arby, Array), 4)
+                Array.Copy(ByteConverter.FromHex(String.Format("{0:X8}", iLen + 2)), arby, 4)
                 Array.Copy(arbyCtrlBlock, 0, arby, 4, 2)
                 Array.Copy(arbyCtrlBlockEncrypt, 0, arby, 6, iLen)
 
