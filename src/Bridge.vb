@@ -220,10 +220,6 @@ Public Class Bridge
         Dim iContainerLen As Integer
         Dim iLen As Integer
 
-        Dim sAssembly As String
-
-        sAssembly = My.Application.Info.AssemblyName
-
         If Not moContainer.Card Is Nothing Then
 
             If mbCrypt Then
